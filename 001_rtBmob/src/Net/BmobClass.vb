@@ -1,0 +1,171 @@
+Imports System.IO
+Imports Windows.System.Threading
+Imports Windows.UI.Popups
+Imports Windows.UI.Xaml
+Namespace Net
+''' <summary>
+''' Each request builds its own HttpClient with the two Bmob headers. Exceptions inside a request
+''' are caught and dropped, so a failed call still completes normally.
+''' </summary>
+Class BmobNet
+
+
+    ''' <summary>
+    ''' This id is sent as UserID in every record and is the filter GetScore uses to find this
+    ''' device's scores.
+    ''' </summary>
+    Public Sub New(DeviceUniqueId As String)
+        userid = DeviceUniqueId
+    End Sub
+    Dim GetScoreDelegate As [Delegate]
+
+    Dim userid, appname As String
+    Dim appkey As String = "YOUR_BMOB_APPLICATION_ID"
+    Dim restkey As String = "YOUR_BMOB_REST_API_KEY"
+    ''' <summary>
+    ''' Nothing is sent when appname is Nothing.
+    ''' </summary>
+    Public Async Function install(appname As String) As Task
+
+        If appname IsNot Nothing Then
+            Me.appname = appname
+            Dim msg As String = Nothing
+            Using ms As New System.IO.MemoryStream(1)
+                Try
+                    Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
+                    Dim myresutl As New BmobMessage
+                    myresutl.UserID = userid
+                    myresutl.Message = appname
+                    Dim data = myresutl
+                    ser.WriteObject(ms, data)
+                    Dim jsondata = ms.ToArray
+                    Dim haltp As New Windows.Web.Http.HttpClient
+                    haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
+                    haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
+                    Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
+                    post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
+                    Dim res = Await haltp.PostAsync(New Uri("https://api.bmob.cn/1/classes/install", UriKind.Absolute), post)
+                    msg = Await res.Content.ReadAsStringAsync
+                Catch ex As Exception
+
+                End Try
+            End Using
+        End If
+    End Function
+    Public Async Function upScore(appname As String, score As Integer) As Task
+
+        If appname IsNot Nothing Then
+            Me.appname = appname
+            Dim msg As String = Nothing
+            Using ms As New System.IO.MemoryStream(1)
+                Try
+                    Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
+                    Dim myresutl As New BmobMessage
+                    myresutl.UserID = userid
+                    myresutl.Message = appname
+                    ' The score is sent in the MsgType field.
+                    myresutl.MsgType = score
+                    Dim data = myresutl
+                    ser.WriteObject(ms, data)
+                    Dim jsondata = ms.ToArray
+                    Dim haltp As New Windows.Web.Http.HttpClient
+                    haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
+                    haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
+                    Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
+                    post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
+                    Dim res = Await haltp.PostAsync(New Uri("https://api.bmob.cn/1/classes/Score", UriKind.Absolute), post)
+                    msg = Await res.Content.ReadAsStringAsync
+                Catch ex As Exception
+
+                End Try
+            End Using
+        End If
+    End Function
+    ''' <summary>
+    ''' A Nothing callback keeps the delegate stored by an earlier call. The delegate is invoked
+    ''' with a single BmobResults argument, so it must accept one.
+    ''' </summary>
+    Public Async Function GetScore(callback As [Delegate]) As Task
+        Dim result As BmobResults = Nothing
+        If callback IsNot Nothing Then
+            GetScoreDelegate = callback
+        End If
+        Try
+            Using ms As New System.IO.MemoryStream(1)
+                Dim haltp As New Windows.Web.Http.HttpClient
+                haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
+                haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
+                ' The userid is placed inside the JSON quotes without escaping, so it must not
+                ' contain a double quote or backslash. For userid "abc" the query becomes
+                ' where=%7B%22UserID%22%3A%22abc%22%7D.
+                Dim message = System.Net.WebUtility.UrlEncode("{""UserID"":""" & userid & """}")
+                ' count=1 asks for the total number of matches, which fills BmobResults.count.
+                Dim response = Await haltp.GetAsync(New Uri("https://api.bmob.cn/1/classes/Score?where=" & message & "&count=1"))
+                ' A non-success status throws here. The catch below leaves result as Nothing, so
+                ' the callback is skipped.
+                response.EnsureSuccessStatusCode()
+                Dim iis = Await response.Content.ReadAsInputStreamAsync
+                Dim sda As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobResults))
+                result = DirectCast(sda.ReadObject(iis.AsStreamForRead), BmobResults)
+                haltp.Dispose()
+            End Using
+        Catch ex As Exception
+
+        End Try
+        If result IsNot Nothing Then GetScoreDelegate.DynamicInvoke(result)
+
+    End Function
+
+    Public Async Function SendMessage(Nick As String, RMB As Integer) As Task
+        ' Nothing is sent when Nick is Nothing or RMB is zero. Negative amounts are still sent.
+        If Nick IsNot Nothing AndAlso RMB <> 0 Then
+            Dim msg As String = Nothing
+            Using ms As New System.IO.MemoryStream(1)
+                Try
+                    Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
+                    Dim myresutl As New BmobMessage
+                    ' The request has fixed text, the amount in MsgType, and UsermsgID set to 0.
+                    myresutl.Message = "兑换积分"
+                    myresutl.MsgType = RMB
+                    myresutl.Nick = "💋支付宝💋 " + Nick
+                    myresutl.UserID = userid
+                    myresutl.UsermsgID = 0
+                    Dim data = myresutl
+                    ser.WriteObject(ms, data)
+                    Dim jsondata = ms.ToArray
+                    Dim haltp As New Windows.Web.Http.HttpClient
+                    haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
+                    haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
+                    Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
+                    post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
+                    Dim res = Await haltp.PostAsync(New Uri("https://api.bmob.cn/1/classes/Message", UriKind.Absolute), post)
+                    msg = Await res.Content.ReadAsStringAsync
+                Catch ex As Exception
+
+                End Try
+            End Using
+        End If
+    End Function
+
+End Class
+Public Class BmobData
+    Public Property data As BmobResults
+
+End Class
+''' <summary>
+''' The serializer matches these property names to JSON keys exactly, so their lower-case spelling
+''' must stay.
+''' </summary>
+Public Class BmobResults
+    Public Property count As Integer
+    Public Property results As New List(Of BmobMsgData)
+    Public Property result As bmobresult
+
+End Class
+Public Class bmobresult
+    Public Property code As Integer
+
+    Public Property message As String
+
+End Class
+End Namespace
