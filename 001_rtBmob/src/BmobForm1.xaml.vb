@@ -33,6 +33,17 @@ Friend NotInheritable Class BmobForm1
         bmobclient = New BmobNet(MeUserID)
     End Sub
 
+    Protected Overrides Async Sub OnNavigatedTo(e As NavigationEventArgs)
+        AddHandler HardwareButtons.BackPressed, AddressOf BackPressed
+        If Not initbool Then
+            initbool = True
+            init()
+            Appname = Windows.ApplicationModel.Package.Current.Id.Name
+            Await bmobclient.install(Appname)
+        End If
+        Await bmobclient.GetScore(New Action(Of BmobResults)(AddressOf ShowScore))
+    End Sub
+
     Public Sub BackPressed(s As Object, e As BackPressedEventArgs)
         e.Handled = True
         RemoveHandler HardwareButtons.BackPressed, New EventHandler(Of BackPressedEventArgs)(AddressOf BackPressed)

@@ -22,6 +22,7 @@ Class BmobNet
     Dim userid, appname As String
     Dim appkey As String = "YOUR_BMOB_APPLICATION_ID"
     Dim restkey As String = "YOUR_BMOB_REST_API_KEY"
+    Dim api As String = If(Environment.GetEnvironmentVariable("BMOB_API_URL"), "https://api.bmob.cn")
     ''' <summary>
     ''' Nothing is sent when appname is Nothing.
     ''' </summary>
@@ -44,7 +45,7 @@ Class BmobNet
                     haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                     Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
                     post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
-                    Dim res = Await haltp.PostAsync(New Uri("https://api.bmob.cn/1/classes/install", UriKind.Absolute), post)
+                    Dim res = Await haltp.PostAsync(New Uri(api & "/1/classes/install", UriKind.Absolute), post)
                     msg = Await res.Content.ReadAsStringAsync
                 Catch ex As Exception
 
@@ -73,7 +74,7 @@ Class BmobNet
                     haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                     Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
                     post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
-                    Dim res = Await haltp.PostAsync(New Uri("https://api.bmob.cn/1/classes/Score", UriKind.Absolute), post)
+                    Dim res = Await haltp.PostAsync(New Uri(api & "/1/classes/Score", UriKind.Absolute), post)
                     msg = Await res.Content.ReadAsStringAsync
                 Catch ex As Exception
 
@@ -100,7 +101,7 @@ Class BmobNet
                 ' where=%7B%22UserID%22%3A%22abc%22%7D.
                 Dim message = System.Net.WebUtility.UrlEncode("{""UserID"":""" & userid & """}")
                 ' count=1 asks for the total number of matches, which fills BmobResults.count.
-                Dim response = Await haltp.GetAsync(New Uri("https://api.bmob.cn/1/classes/Score?where=" & message & "&count=1"))
+                Dim response = Await haltp.GetAsync(New Uri(api & "/1/classes/Score?where=" & message & "&count=1"))
                 ' A non-success status throws here. The catch below leaves result as Nothing, so
                 ' the callback is skipped.
                 response.EnsureSuccessStatusCode()
@@ -138,7 +139,7 @@ Class BmobNet
                     haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                     Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
                     post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
-                    Dim res = Await haltp.PostAsync(New Uri("https://api.bmob.cn/1/classes/Message", UriKind.Absolute), post)
+                    Dim res = Await haltp.PostAsync(New Uri(api & "/1/classes/Message", UriKind.Absolute), post)
                     msg = Await res.Content.ReadAsStringAsync
                 Catch ex As Exception
 
