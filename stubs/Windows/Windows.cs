@@ -325,12 +325,13 @@ namespace Windows.UI.Xaml
                 : to == typeof(bool) ? bool.Parse(text)
                 : to.IsAssignableFrom(typeof(string)) ? text : null;
 
+            var platformTypes = typeof(Window).Assembly.GetTypes();
             var xaml = XElement.Load(type.Assembly.GetManifestResourceStream(resourceLocator.AbsolutePath.TrimStart('/')));
             foreach (var node in xaml.Descendants())
             {
                 var ns = node.Name.NamespaceName;
                 var elementType = ns.StartsWith("using:") ? type.Assembly.GetType($"{ns[6..]}.{node.Name.LocalName}")
-                    : typeof(Window).Assembly.GetTypes().FirstOrDefault(t => t.Name == node.Name.LocalName && t.Namespace.StartsWith("Windows.UI.Xaml"));
+                    : platformTypes.FirstOrDefault(t => t.Name == node.Name.LocalName && t.Namespace.StartsWith("Windows.UI.Xaml"));
                 // Layout panels, brushes and property elements have nothing to read them here.
                 if (elementType == null) continue;
                 var element = Activator.CreateInstance(elementType);
