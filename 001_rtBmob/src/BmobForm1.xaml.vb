@@ -66,14 +66,18 @@ Friend NotInheritable Class BmobForm1
         Amount.Text = (e.NewValue) & "元"
     End Sub
 
-    Private Sub UPBUT_Click(sender As Object, e As RoutedEventArgs) Handles UPBUT.Click
+    Private Async Sub UPBUT_Click(sender As Object, e As RoutedEventArgs) Handles UPBUT.Click
         If UserID.Text Is Nothing OrElse UserID.Text.Length = 0 Then
             Dim s = New MessageDialog("亲，请输入支付宝帐号！木有帐号，我可要兑换给自己了哦", "提示").ShowAsync()
             Exit Sub
         End If
         If mescore >= slider.Value * 100 Then
-            Dim t = bmobclient.SendMessage(UserID.Text, CInt(slider.Value))
-            Dim result = New MessageDialog("亲，兑换已上传到服务器，后续请还多多赚取积分!", "提示").ShowAsync()
+            Try
+                Await bmobclient.SendMessage(UserID.Text, CInt(slider.Value))
+                Dim result = New MessageDialog("亲，兑换已上传到服务器，后续请还多多赚取积分!", "提示").ShowAsync()
+            Catch ex As Exception
+                Dim result = New MessageDialog("亲，兑换上传失败，请检查网络后再试", "提示").ShowAsync()
+            End Try
         Else
             Dim t As MessageDialog = New MessageDialog("亲，当前可用积分还未达到你所选定兑换的积分要求！请多多赚取积分", "提示")
             Dim result = t.ShowAsync()

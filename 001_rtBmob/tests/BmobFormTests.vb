@@ -87,6 +87,8 @@ Public Class BmobFormTests
         Assert.Empty(Find("Message", sent))
         Dim id = DeviceId(screen)
         AddScore(id, 100)
+        Assert.Contains("亲，兑换上传失败", Open("type UserID " & account, "set slider 1", "offline", "tap 升级兑换"))
+        Assert.Empty(Find("Message", sent))
         Assert.Contains("亲，兑换已上传到服务器", Open("type UserID " & account, "set slider 1", "tap 升级兑换"))
         Dim message = Assert.Single(Find("Message", sent))
         Assert.Equal(id, message("UserID").ToString())

@@ -57,7 +57,8 @@ namespace vip
         {
             // A back press closes the address popup before it walks back through web history. It
             // is marked handled only when one of these happens; otherwise the system back action
-            // runs.
+            // runs. While another page is shown over this cached one, that page takes the press.
+            if (this.Frame.Content != this) return;
             if (this.po2.IsOpen)
             {
                 this.po2.IsOpen = false;

@@ -38,6 +38,7 @@ public class AppTests
         var screen = Launch("tap 首页\ntap 我的\ntap 复制网址\nback\nshow\nback\nback");
         Assert.Contains("web1: http://m.vip.com/user.html\npo2: False", screen);
         Assert.EndsWith("web: http://m.vip.com/\napp closed\n", screen);
+        Assert.Contains("page: vip.MainPage\nweb1: http://m.vip.com/user.html\n", Launch("tap 首页\ntap 我的\ntap 挣话费\nback\nback\nshow"));
     }
 
     [Fact]

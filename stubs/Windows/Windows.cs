@@ -240,11 +240,12 @@ namespace Windows.UI.Xaml
         internal void OnLoaded() => Loaded?.Invoke(this, new());
     }
 
-    // One launch of the app: its content, status bar, open dialog and Back handlers.
+    // One launch of the app: its content, status bar, open dialog, Back handlers and whether the network is off.
     public sealed class Window
     {
         internal StatusBar StatusBar = new();
         internal MessageDialog Dialog;
+        internal bool Offline;
         internal EventHandler<BackPressedEventArgs> BackPressed;
         public static Window Current { get; private set; }
         public FrameworkElement Content { get; set; }
@@ -301,11 +302,12 @@ namespace Windows.UI.Xaml
                     if (frame.CanGoBack) frame.GoBack();
                     else app.Exit();
                     break;
+                case "offline": window.Offline = true; break;
                 case "show":
                     foreach (var e in elements.Where(e => e.Name != null)) Console.WriteLine($"{e.Name}: {e}");
                     break;
                 default:
-                    Console.WriteLine($"can't {line}; actions: tap NAME|LABEL|CONTENT, type TEXTBOX TEXT, set SLIDER VALUE, back, show");
+                    Console.WriteLine($"can't {line}; actions: tap NAME|LABEL|CONTENT, type TEXTBOX TEXT, set SLIDER VALUE, back, offline, show");
                     break;
             }
         }
@@ -581,6 +583,7 @@ namespace Windows.Web.Http
         async Task<HttpResponseMessage> SendAsync(HttpRequestMessage request)
         {
             foreach (var header in DefaultRequestHeaders) request.Headers.Add(header.Key, header.Value);
+            if (UI.Xaml.Window.Current.Offline) throw new global::System.Net.Http.HttpRequestException("The phone's network is off.");
             Interlocked.Increment(ref Pending);
             try
             {

@@ -4,8 +4,9 @@ Imports Windows.UI.Popups
 Imports Windows.UI.Xaml
 Namespace Net
 ''' <summary>
-''' Each request builds its own HttpClient with the two Bmob headers. Exceptions inside a request
-''' are caught and dropped, so a failed call still completes normally.
+''' Each request builds its own HttpClient with the two Bmob headers and disposes it. Exceptions inside
+''' a request are caught and dropped, so a failed call still completes normally, except in SendMessage,
+''' which passes a failed request or an error status on to its caller.
 ''' </summary>
 Class BmobNet
 
@@ -31,7 +32,7 @@ Class BmobNet
         If appname IsNot Nothing Then
             Me.appname = appname
             Dim msg As String = Nothing
-            Using ms As New System.IO.MemoryStream(1)
+            Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
                 Try
                     Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
                     Dim myresutl As New BmobMessage
@@ -40,7 +41,6 @@ Class BmobNet
                     Dim data = myresutl
                     ser.WriteObject(ms, data)
                     Dim jsondata = ms.ToArray
-                    Dim haltp As New Windows.Web.Http.HttpClient
                     haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
                     haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                     Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
@@ -58,7 +58,7 @@ Class BmobNet
         If appname IsNot Nothing Then
             Me.appname = appname
             Dim msg As String = Nothing
-            Using ms As New System.IO.MemoryStream(1)
+            Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
                 Try
                     Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
                     Dim myresutl As New BmobMessage
@@ -69,7 +69,6 @@ Class BmobNet
                     Dim data = myresutl
                     ser.WriteObject(ms, data)
                     Dim jsondata = ms.ToArray
-                    Dim haltp As New Windows.Web.Http.HttpClient
                     haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
                     haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                     Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
@@ -92,8 +91,7 @@ Class BmobNet
             GetScoreDelegate = callback
         End If
         Try
-            Using ms As New System.IO.MemoryStream(1)
-                Dim haltp As New Windows.Web.Http.HttpClient
+            Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
                 haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
                 haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                 ' The userid is placed inside the JSON quotes without escaping, so it must not
@@ -121,7 +119,7 @@ Class BmobNet
         ' Nothing is sent when Nick is Nothing or RMB is zero. Negative amounts are still sent.
         If Nick IsNot Nothing AndAlso RMB <> 0 Then
             Dim msg As String = Nothing
-            Using ms As New System.IO.MemoryStream(1)
+            Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
                 Try
                     Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
                     Dim myresutl As New BmobMessage
@@ -134,15 +132,15 @@ Class BmobNet
                     Dim data = myresutl
                     ser.WriteObject(ms, data)
                     Dim jsondata = ms.ToArray
-                    Dim haltp As New Windows.Web.Http.HttpClient
                     haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
                     haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                     Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
                     post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
                     Dim res = Await haltp.PostAsync(New Uri(api & "/1/classes/Message", UriKind.Absolute), post)
                     msg = Await res.Content.ReadAsStringAsync
+                    res.EnsureSuccessStatusCode()
                 Catch ex As Exception
-
+                    Throw
                 End Try
             End Using
         End If
