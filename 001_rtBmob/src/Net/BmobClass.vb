@@ -35,10 +35,9 @@ Class BmobNet
             Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
                 Try
                     Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
-                    Dim myresutl As New BmobMessage
-                    myresutl.UserID = userid
-                    myresutl.Message = appname
-                    Dim data = myresutl
+                    Dim data As New BmobMessage
+                    data.UserID = userid
+                    data.Message = appname
                     ser.WriteObject(ms, data)
                     Dim jsondata = ms.ToArray
                     haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
@@ -61,12 +60,11 @@ Class BmobNet
             Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
                 Try
                     Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
-                    Dim myresutl As New BmobMessage
-                    myresutl.UserID = userid
-                    myresutl.Message = appname
+                    Dim data As New BmobMessage
+                    data.UserID = userid
+                    data.Message = appname
                     ' The score is sent in the MsgType field.
-                    myresutl.MsgType = score
-                    Dim data = myresutl
+                    data.MsgType = score
                     ser.WriteObject(ms, data)
                     Dim jsondata = ms.ToArray
                     haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
@@ -122,14 +120,13 @@ Class BmobNet
             Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
                 Try
                     Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
-                    Dim myresutl As New BmobMessage
+                    Dim data As New BmobMessage
                     ' The request has fixed text, the amount in MsgType, and UsermsgID set to 0.
-                    myresutl.Message = "兑换积分"
-                    myresutl.MsgType = RMB
-                    myresutl.Nick = "💋支付宝💋 " + Nick
-                    myresutl.UserID = userid
-                    myresutl.UsermsgID = 0
-                    Dim data = myresutl
+                    data.Message = "兑换积分"
+                    data.MsgType = RMB
+                    data.Nick = "💋支付宝💋 " + Nick
+                    data.UserID = userid
+                    data.UsermsgID = 0
                     ser.WriteObject(ms, data)
                     Dim jsondata = ms.ToArray
                     haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
