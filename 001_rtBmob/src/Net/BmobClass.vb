@@ -32,7 +32,7 @@ Class BmobNet
         If appname IsNot Nothing Then
             Me.appname = appname
             Dim msg As String = Nothing
-            Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
+            Using ms As New System.IO.MemoryStream(1), client As New Windows.Web.Http.HttpClient
                 Try
                     Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
                     Dim data As New BmobMessage
@@ -40,11 +40,11 @@ Class BmobNet
                     data.Message = appname
                     ser.WriteObject(ms, data)
                     Dim jsondata = ms.ToArray
-                    haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
-                    haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
+                    client.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
+                    client.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                     Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
                     post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
-                    Dim res = Await haltp.PostAsync(New Uri(api & "/1/classes/install", UriKind.Absolute), post)
+                    Dim res = Await client.PostAsync(New Uri(api & "/1/classes/install", UriKind.Absolute), post)
                     msg = Await res.Content.ReadAsStringAsync
                 Catch ex As Exception
 
@@ -57,7 +57,7 @@ Class BmobNet
         If appname IsNot Nothing Then
             Me.appname = appname
             Dim msg As String = Nothing
-            Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
+            Using ms As New System.IO.MemoryStream(1), client As New Windows.Web.Http.HttpClient
                 Try
                     Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
                     Dim data As New BmobMessage
@@ -67,11 +67,11 @@ Class BmobNet
                     data.MsgType = score
                     ser.WriteObject(ms, data)
                     Dim jsondata = ms.ToArray
-                    haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
-                    haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
+                    client.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
+                    client.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                     Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
                     post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
-                    Dim res = Await haltp.PostAsync(New Uri(api & "/1/classes/Score", UriKind.Absolute), post)
+                    Dim res = Await client.PostAsync(New Uri(api & "/1/classes/Score", UriKind.Absolute), post)
                     msg = Await res.Content.ReadAsStringAsync
                 Catch ex As Exception
 
@@ -89,22 +89,21 @@ Class BmobNet
             GetScoreDelegate = callback
         End If
         Try
-            Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
-                haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
-                haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
+            Using client As New Windows.Web.Http.HttpClient
+                client.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
+                client.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                 ' The userid is placed inside the JSON quotes without escaping, so it must not
                 ' contain a double quote or backslash. For userid "abc" the query becomes
                 ' where=%7B%22UserID%22%3A%22abc%22%7D.
                 Dim message = System.Net.WebUtility.UrlEncode("{""UserID"":""" & userid & """}")
                 ' count=1 asks for the total number of matches, which fills BmobResults.count.
-                Dim response = Await haltp.GetAsync(New Uri(api & "/1/classes/Score?where=" & message & "&count=1"))
+                Dim response = Await client.GetAsync(New Uri(api & "/1/classes/Score?where=" & message & "&count=1"))
                 ' A non-success status throws here. The catch below leaves result as Nothing, so
                 ' the callback is skipped.
                 response.EnsureSuccessStatusCode()
                 Dim iis = Await response.Content.ReadAsInputStreamAsync
                 Dim sda As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobResults))
                 result = DirectCast(sda.ReadObject(iis.AsStreamForRead), BmobResults)
-                haltp.Dispose()
             End Using
         Catch ex As Exception
 
@@ -117,7 +116,7 @@ Class BmobNet
         ' Nothing is sent when Nick is Nothing or RMB is zero. Negative amounts are still sent.
         If Nick IsNot Nothing AndAlso RMB <> 0 Then
             Dim msg As String = Nothing
-            Using ms As New System.IO.MemoryStream(1), haltp As New Windows.Web.Http.HttpClient
+            Using ms As New System.IO.MemoryStream(1), client As New Windows.Web.Http.HttpClient
                 Try
                     Dim ser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(BmobMessage))
                     Dim data As New BmobMessage
@@ -129,11 +128,11 @@ Class BmobNet
                     data.UsermsgID = 0
                     ser.WriteObject(ms, data)
                     Dim jsondata = ms.ToArray
-                    haltp.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
-                    haltp.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
+                    client.DefaultRequestHeaders.Item("X-Bmob-Application-Id") = appkey
+                    client.DefaultRequestHeaders.Item("X-Bmob-REST-API-Key") = restkey
                     Dim post As New Windows.Web.Http.HttpStringContent(System.Text.Encoding.UTF8.GetString(jsondata, 0, jsondata.Length))
                     post.Headers.ContentType = New Windows.Web.Http.Headers.HttpMediaTypeHeaderValue("application/json")
-                    Dim res = Await haltp.PostAsync(New Uri(api & "/1/classes/Message", UriKind.Absolute), post)
+                    Dim res = Await client.PostAsync(New Uri(api & "/1/classes/Message", UriKind.Absolute), post)
                     msg = Await res.Content.ReadAsStringAsync
                     res.EnsureSuccessStatusCode()
                 Catch ex As Exception
