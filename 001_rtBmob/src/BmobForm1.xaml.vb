@@ -46,7 +46,7 @@ Friend NotInheritable Class BmobForm1
 
     Public Sub BackPressed(s As Object, e As BackPressedEventArgs)
         e.Handled = True
-        RemoveHandler HardwareButtons.BackPressed, New EventHandler(Of BackPressedEventArgs)(AddressOf BackPressed)
+        RemoveHandler HardwareButtons.BackPressed, AddressOf BackPressed
         Me.Frame.GoBack()
     End Sub
 

@@ -32,7 +32,7 @@ namespace vip
             if (!this.localSettings.Values.ContainsKey("Version"))
             {
                 MessageDialog msg = new MessageDialog("新版提示：本版本新增挣话费功能，赶快去看看吧", "新版提示");
-                msg.Commands.Add(new UICommand("去看看", new UICommandInvokedHandler(this.CommandInvokedHandler1)));
+                msg.Commands.Add(new UICommand("去看看", this.CommandInvokedHandler1));
                 await msg.ShowAsync();
                 // The Version key is written only after the dialog is closed, so the notice, the
                 // home-page load and the status-bar setup below run only while the key is absent.
@@ -66,7 +66,7 @@ namespace vip
             }
             else
             {
-                if (web1.CanGoBack == true)
+                if (web1.CanGoBack)
                 {
                     web1.GoBack();
                     e.Handled = true;
